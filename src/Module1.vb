@@ -35,16 +35,16 @@ Module Module1
                 calledFrom = ProcessInput(arg)
             Next
             If calledFrom.ToLower.Contains("callto:") Or calledFrom.ToLower.Contains("tel:") Then
-                calledFrom = calledFrom.Replace("/uri:callto:", "").Trim
-                calledFrom = calledFrom.Replace("/uri:tel:", "").Trim
+                calledFrom = Replace(calledFrom, "/uri:callto:", "", , , CompareMethod.Text).Trim
+                calledFrom = Replace(calledFrom, "/uri:tel:", "", , , CompareMethod.Text).Trim
                 url = ("http://localhost:" & port & "/AutoDialRequest?mobileno=" & EncodeValue(calledFrom) & "&" & "waitresponse=false")
             ElseIf calledFrom.ToLower.Contains("clientdialer:") Then
-                calledFrom = calledFrom.ToLower.Replace("/uri:clientdialer://autodialrequest/?", "").Trim
+                calledFrom = Replace(calledFrom, "/uri:clientdialer://autodialrequest/?", "", , , CompareMethod.Text).Trim
                 ' Turning "=" into "&" makes keys and values alternate, so odd indexes hold
                 ' values: "action=dial&mobileno=123&waitresponse=true" splits into six parts,
                 ' segs(1)="dial", segs(3)="123", segs(5)="true", and segs(7) is the callback when
                 ' present.
-                calledFrom = calledFrom.ToLower.Replace("=", "&").Trim
+                calledFrom = calledFrom.Replace("=", "&").Trim
 
                 Dim segs() As String = calledFrom.Split(New [Char]() {"&"c})
 
