@@ -37,7 +37,7 @@ Module Module1
             If calledFrom.ToLower.Contains("callto:") Or calledFrom.ToLower.Contains("tel:") Then
                 calledFrom = Replace(calledFrom, "/uri:callto:", "", , , CompareMethod.Text).Trim
                 calledFrom = Replace(calledFrom, "/uri:tel:", "", , , CompareMethod.Text).Trim
-                url = ("http://localhost:" & port & "/AutoDialRequest?mobileno=" & EncodeValue(calledFrom) & "&" & "waitresponse=false")
+                url = "http://localhost:" & port & "/AutoDialRequest?mobileno=" & EncodeValue(calledFrom) & "&waitresponse=false"
             ElseIf calledFrom.ToLower.Contains("clientdialer:") Then
                 calledFrom = Replace(calledFrom, "/uri:clientdialer://autodialrequest/?", "", , , CompareMethod.Text).Trim
                 ' Turning "=" into "&" makes keys and values alternate, so odd indexes hold
@@ -52,15 +52,15 @@ Module Module1
                 ' error.
                 If segs(1).ToLower = "dial" Then
                     If segs.Count = 6 Then
-                        url = ("http://localhost:" & port & "/AutoDialRequest?mobileno=" & EncodeValue(segs(3)) & "&" & "waitresponse=" & EncodeValue(segs(5)))
+                        url = "http://localhost:" & port & "/AutoDialRequest?mobileno=" & EncodeValue(segs(3)) & "&waitresponse=" & EncodeValue(segs(5))
                     ElseIf segs.Count = 8 Then
-                        url = ("http://localhost:" & port & "/AutoDialRequest?mobileno=" & EncodeValue(segs(3)) & "&" & "waitresponse=" & EncodeValue(segs(5)) & "&callback=" & EncodeValue(segs(7)))
+                        url = "http://localhost:" & port & "/AutoDialRequest?mobileno=" & EncodeValue(segs(3)) & "&waitresponse=" & EncodeValue(segs(5)) & "&callback=" & EncodeValue(segs(7))
                     End If
                 ElseIf segs(1).ToLower = "disconnect" Then
                     If segs.Count = 6 Then
-                        url = ("http://localhost:" & port & "/AutoDialDisconnectRequest?mobileno=" & EncodeValue(segs(3)) & "&" & "waitresponse=" & EncodeValue(segs(5)))
+                        url = "http://localhost:" & port & "/AutoDialDisconnectRequest?mobileno=" & EncodeValue(segs(3)) & "&waitresponse=" & EncodeValue(segs(5))
                     ElseIf segs.Count = 8 Then
-                        url = ("http://localhost:" & port & "/AutoDialDisconnectRequest?mobileno=" & EncodeValue(segs(3)) & "&" & "waitresponse=" & EncodeValue(segs(5)) & "&callback=" & EncodeValue(segs(7)))
+                        url = "http://localhost:" & port & "/AutoDialDisconnectRequest?mobileno=" & EncodeValue(segs(3)) & "&waitresponse=" & EncodeValue(segs(5)) & "&callback=" & EncodeValue(segs(7))
                     End If
                 End If
             End If
