@@ -46,7 +46,7 @@ Module Module1
                 ' present.
                 calledFrom = calledFrom.Replace("=", "&").Trim
 
-                Dim segs() As String = calledFrom.Split(New [Char]() {"&"c})
+                Dim segs() As String = calledFrom.Split("&"c)
 
                 ' Input with fewer than two segments throws here, and the catch below prints the
                 ' error.
